@@ -17,6 +17,7 @@ Public Class ParaMESH_Wait
                 .FileName = e.Argument.ToString()
             End With
             .Start()
+            .WaitForExit()  'Keep the worker busy until the update has installed
         End With
     End Sub
 End Class
