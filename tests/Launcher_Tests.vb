@@ -130,10 +130,9 @@ Public Class Launcher_Tests
         For Each Version As String In {"1.0", "not a number"}
             Serve(Version, False)
             Assert.Empty(Obj_Server.Run_Answering(AddressOf Main, "No"))
+            Assert.Contains("ParaMESH_IO.exe in " & Install_Folder, Assert.Single(Log_Lines(1)))
+            IO.File.Delete(IO.Path.Combine(Install_Folder, "ParaMESH_IO.log"))  'Before the next start writes to it
         Next
-        Dim Lines As String() = Log_Lines(2)
-        Assert.Equal(2, Lines.Length)
-        Assert.All(Lines, Sub(Line) Assert.Contains("ParaMESH_IO.exe in " & Install_Folder, Line))
     End Sub
 
     <Fact>
