@@ -63,12 +63,15 @@ Friend Module ParaMESH_Start
                                         End If
                                         'Clean up by deleting downloaded files
                                         Dim Del_File As Boolean = False
-                                        While Not Del_File
+                                        Dim Del_Tries As Integer = 0    'Give up after 10 tries if the file stays locked
+                                        While Not Del_File And Del_Tries < 10
                                             Try
                                                 IO.File.Delete(Internet_Cache & "\ParaMESH_Update.exe")
                                                 Del_File = True
                                             Catch ex As Exception
                                                 Del_File = False
+                                                Del_Tries += 1
+                                                Threading.Thread.Sleep(500)    'Pause before trying again
                                             End Try
                                         End While
                                     Else
@@ -84,6 +87,7 @@ Friend Module ParaMESH_Start
                 End If
             End If
         Catch ex As Exception
+            If Version_File IsNot Nothing Then Version_File.Close()    'Release the connection if reading the version number failed
         End Try
         'Loader
         If Update_Success Then  'Update was successful

@@ -18,6 +18,7 @@ Public Class ParaMESH_Wait
             End With
             .Start()
             .WaitForExit()  'Keep the worker busy until the update has installed
+            .Close()    'Release the process handle
         End With
     End Sub
 End Class
