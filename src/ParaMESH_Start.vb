@@ -40,7 +40,7 @@ Friend Module ParaMESH_Start
                                 .Box_Message.Text = "Please wait while ParaMESH downloads the update..."
                                 Dim Internet_Cache As String = System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)
                                 Try
-                                    Obj_Source.DownloadFileAsync(New Uri(Download_URL & "/ParaMESH_Update." & Last_Version.ToString()), Internet_Cache & "\ParaMESH_Update.exe")   'Download update from internet (background process)
+                                    Obj_Source.DownloadFileAsync(New Uri(Download_URL & "/ParaMESH_Update." & Last_Version), Internet_Cache & "\ParaMESH_Update.exe")   'Download update from internet (background process)
                                     While Obj_Source.IsBusy    'Wait for the download to complete
                                         Windows.Forms.Application.DoEvents()
                                     End While
